@@ -257,7 +257,7 @@ Public Class ArtNet
                     If inProto <> 14 Then Debug.WriteLine("Possible Version Conflict!")
                     Dim inSequence As Byte = Data(12)
                     Dim unused As Byte = Data(13)
-                    Dim inUniverse As Short = MakeInt16(Data(15), Data(14))
+                    Dim inUniverse As Short = MakeInt16(Data(14), Data(15))
                     ' Length comes high byte first, so 0x02, 0x00 gives 512. A high byte of 0x80
                     ' or more makes it negative; the loop then runs no times and an all-zero array
                     ' is raised.
