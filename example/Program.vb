@@ -13,7 +13,6 @@ Module Program
         node.SendDMX(1, {10, 20, 30, 40}, 4)
         Thread.Sleep(500)
         Console.WriteLine("Detected: " & node.Detected)
-        ' The receive thread never ends by itself.
-        End
+        node.CloseSocket()
     End Sub
 End Module

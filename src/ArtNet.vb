@@ -4,6 +4,7 @@ Imports System.Net.Sockets
 Imports System.Threading
 
 Public Class ArtNet
+    Implements IDisposable
     Dim UDP_Server As UdpClient
     Dim UDP_Client As New UdpClient
     Dim RecieveThread As Threading.Thread
@@ -412,6 +413,7 @@ Public Class ArtNet
         Try
             UDP_Server = New UdpClient(Port)
             RecieveThread = New Thread(AddressOf UDP_Recieve)
+            RecieveThread.IsBackground = True
             RecieveThread.Start()
 
         Catch ex As Exception
@@ -435,7 +437,7 @@ Public Class ArtNet
 
     Private Sub UDP_Recieve()
 
-        While True
+        While UDP_Server.Client IsNot Nothing
             Try
                 Dim Remote As New System.Net.IPEndPoint(System.Net.IPAddress.Broadcast, 0)
                 Dim data() As Byte = UDP_Server.Receive(Remote)
@@ -455,11 +457,12 @@ Public Class ArtNet
 
     End Sub
 
-    Private Sub CloseSocket()
+    Public Sub CloseSocket() Implements IDisposable.Dispose
 
         Try
-            ' Closing first makes a blocked Receive return with an exception before the thread is
-            ' aborted.
+            ' Closing makes a blocked Receive return with an exception, and the receive loop ends
+            ' once the socket is closed. Abort is not supported on .NET and throws, which is caught.
+            UDP_Client.Close()
             UDP_Server.Close()
             RecieveThread.Abort()
 

@@ -3,7 +3,7 @@
 Public Class ArtNetTests
     Const Device As String = "127.0.0.2"
     Shared ReadOnly Heard As New BlockingCollection(Of (Universe As Integer, DMX As Byte()))
-    Shared ReadOnly Node As ArtNet = StartNode()
+    Shared Node As ArtNet = StartNode()
     Shared ReadOnly DetectedAtStart As Boolean = Node.Detected
 
     Shared Function StartNode() As ArtNet
@@ -157,5 +157,14 @@ Public Class ArtNetTests
         SendFromDevice(ArtDmx(1, 0, 1, 1))
         Node.SendDMX(0, {2}, 1)
         Assert.Equal(2, NextHeard().DMX(1))
+    End Sub
+
+    <Fact>
+    Sub CloseSocket_ReleasesThePortForANewNode()
+        Node.CloseSocket()
+        Using rebound As New UdpClient(6454)
+        End Using
+        ' The other tests go on with a new node.
+        Node = StartNode()
     End Sub
 End Class
