@@ -255,7 +255,7 @@ Public Class ArtNet
                     Dim inVer As Byte = Data(10)
                     Dim inProto As Byte = Data(11)
                     ' A different protocol version is only logged; the packet is still processed.
-                    If inProto <> 14 Then Debug.WriteLine("Possible Version Conflict!")
+                    If inProto <> ProtocolVersion Then Debug.WriteLine("Possible Version Conflict!")
                     Dim inSequence As Byte = Data(12)
                     Dim unused As Byte = Data(13)
                     Dim inUniverse As Short = MakeInt16(Data(14), Data(15))
@@ -326,8 +326,8 @@ Public Class ArtNet
         ArtReply(19) = CType(shrtArtNetSubnet, Byte)
 
         'OEM
-        ArtReply(20) = CType(HiByte(&HFF), Byte)
-        ArtReply(21) = CType(LoByte(&HFF), Byte)
+        ArtReply(20) = CType(HiByte(OemUser), Byte)
+        ArtReply(21) = CType(LoByte(OemUser), Byte)
 
         'uptime
         ArtReply(22) = CType(&H0, Byte)
