@@ -190,9 +190,9 @@ Public Class ArtNet
             ' Splits the full value, not the 18-character copy. Only exactly four parts update
             ' ArtAddr. A part that is not a number from 0 to 255 makes CByte throw out of this
             ' setter after LocalIPAddress has already changed.
-            Dim dbl As String() = Split(value, ".", , CompareMethod.Text)
-            If UBound(dbl) = 3 Then
-                ArtAddr = {CByte(dbl(0)), CByte(dbl(1)), CByte(dbl(2)), CByte(dbl(3)), CByte(LoByte(DefaultPort)), CByte(HiByte(DefaultPort))}
+            Dim AddressParts As String() = Split(value, ".", , CompareMethod.Text)
+            If UBound(AddressParts) = 3 Then
+                ArtAddr = {CByte(AddressParts(0)), CByte(AddressParts(1)), CByte(AddressParts(2)), CByte(AddressParts(3)), CByte(LoByte(DefaultPort)), CByte(HiByte(DefaultPort))}
             End If
         End Set
     End Property
