@@ -205,7 +205,6 @@ Public Class ArtNet
 
         ' Header plus levels: DataLength 512 gives a 530-byte packet.
         Dim PacketData(17 + DataLength) As Byte
-        Dim ex As Exception
 
         Buffer.BlockCopy(ArtNetHead, 0, PacketData, 0, ArtNetHead.Length)
         PacketData(8) = CType(LoByte(OpOutput), Byte)
@@ -229,7 +228,7 @@ Public Class ArtNet
         Try
             ' Throws if Data holds fewer than DataLength bytes, and then nothing is sent.
             Buffer.BlockCopy(Data, 0, PacketData, 18, DataLength)
-        Catch ex
+        Catch ex As Exception
             Debug.WriteLine("blockcopy failure! " + ex.Message)
             Exit Sub
         End Try
@@ -252,12 +251,9 @@ Public Class ArtNet
 
             Select Case ArtOpCode
                 Case OpOutput
-                    Dim inVer As Byte = Data(10)
                     Dim inProto As Byte = Data(11)
                     ' A different protocol version is only logged; the packet is still processed.
                     If inProto <> ProtocolVersion Then Debug.WriteLine("Possible Version Conflict!")
-                    Dim inSequence As Byte = Data(12)
-                    Dim unused As Byte = Data(13)
                     Dim inUniverse As Short = MakeInt16(Data(14), Data(15))
                     ' Length comes high byte first, so 0x02, 0x00 gives 512. A high byte of 0x80
                     ' or more makes it negative; the loop then runs no times and an all-zero array
@@ -389,16 +385,16 @@ Public Class ArtNet
         ArtReply(204) = CType(&H0, Byte)
         ArtReply(205) = CType(&H0, Byte)
         ArtReply(206) = CType(&H0, Byte)
-        ArtReply(207) = CType(ArtAddr(0), Byte)
-        ArtReply(208) = CType(ArtAddr(1), Byte)
-        ArtReply(209) = CType(ArtAddr(2), Byte)
-        ArtReply(210) = CType(ArtAddr(3), Byte)
+        ArtReply(207) = ArtAddr(0)
+        ArtReply(208) = ArtAddr(1)
+        ArtReply(209) = ArtAddr(2)
+        ArtReply(210) = ArtAddr(3)
         ArtReply(211) = CType(&H0, Byte)
         ArtReply(212) = CType(&H8, Byte) 'style code
 
         ' Each trailing byte holds its own offset, 213 to 238.
         For ID = 213 To 239
-            ArtReply(ID) = CType(ID, Byte)
+            ArtReply(ID) = ID
         Next
 
         ' Must follow the loop above, which also writes offset 239.
@@ -500,7 +496,7 @@ Public Class ArtNet
     ''' </summary>
     Private Function MakeInt16(ByVal lsb As Byte, ByVal msb As Byte) As Short
         Dim shrt As Short = msb
-        shrt = CType(shrt << 8, Short)
+        shrt = shrt << 8
         shrt += lsb
         Return shrt
     End Function
